@@ -1,7 +1,8 @@
 #!/usr/bin/env bash
 # Sets up what the program and its tests need here, as root, and may be run again:
 # Mono, Xvfb and MariaDB (standing in for the customer's SQL Server) with the database
-# and the user sa, and the report server stand-in in stubs/socket-server.
+# and the user sa, and the report server stand-in in stubs/socket-server (its lines go to
+# stubs/socket-server/server.log).
 set -e
 here=$(cd "$(dirname "$0")" && pwd)
 if ! command -v mono >/dev/null || ! command -v xvfb-run >/dev/null || ! command -v mysqld_safe >/dev/null; then
@@ -20,3 +21,9 @@ GRANT ALL ON cash.* TO 'sa'@'localhost';
 GRANT ALL ON cash.* TO 'sa'@'127.0.0.1';
 SQL
 mariadb cash -e "SELECT 1 FROM cash_report LIMIT 1" >/dev/null 2>&1 || mariadb cash < "$here/../001_cashreport/sql/cash_report.sql"
+cd "$here/socket-server"
+npm ci --no-audit --no-fund >/dev/null
+if ! (exec 3<>/dev/tcp/127.0.0.1/"${PORT:-3000}") 2>/dev/null; then
+    (setsid node server.js >> server.log 2>&1 &)
+    for i in $(seq 30); do (exec 3<>/dev/tcp/127.0.0.1/"${PORT:-3000}") 2>/dev/null && break; sleep 1; done
+fi

@@ -1,7 +1,7 @@
 -- The table the report reads: one row a vault, its figures val1..val26 and their names val1N..val26N.
 CREATE TABLE cash_report (
     code_cash INT NOT NULL PRIMARY KEY,
-    name_cash VARCHAR(100),
+    name_cash VARCHAR(100) NOT NULL,
     val1 DECIMAL(18, 2), val1N VARCHAR(100),
     val2 DECIMAL(18, 2), val2N VARCHAR(100),
     val3 DECIMAL(18, 2), val3N VARCHAR(100),

@@ -15,7 +15,7 @@ Module ModuleSocket
     ' 1. الاتصال الأولي
     Public Sub ConnectSocket()
         Try
-            client.ConnectAsync("https://socket-server.example/")
+            client.ConnectAsync(LoadConfig().serverUrl)
             IsConnected = True
             write_log("✅ Connected to server")
 

@@ -1,4 +1,5 @@
 Imports System.IO
+Imports System.Threading
 Imports cash_report
 Imports MySqlConnector
 Imports Xunit
@@ -8,7 +9,7 @@ Imports Xunit
 ''' <summary>
 ''' One test a job of cashreport, run in the output folder with MONO_IOMAP=all, so that the
 ''' program's D:\stk\ is ./D:/stk here. MariaDB and the report server stand-in must be running
-''' (stubs/setup.sh).
+''' (stubs/setup.sh); config.json here is stubs/config.json, which points at them.
 ''' </summary>
 Public Class JobTests
     Const ConnectionString = "Provider=SQLOLEDB;Data Source=127.0.0.1\SQLEXPRESS;Initial Catalog=cash;User ID=sa;Password=secret"
@@ -47,6 +48,45 @@ Public Class JobTests
         Return rs
     End Function
 
+    ''' <summary>Points the program at the stand-ins and connects its socket.</summary>
+    Private Shared Sub Connect()
+        UseConfig(File.ReadAllText("config.json"))
+        ConnectSocket()
+        ' What is emitted before the connection is up is dropped, and the wait times out.
+        For i = 1 To 10
+            If CheckAndInsertRecords(prg, "secret") <> "Timeout waiting for response" Then Exit Sub
+        Next
+    End Sub
+
+    Private Shared Function WaitForLog(pattern As String) As String
+        Dim log = ""
+        For i = 1 To 40
+            Thread.Sleep(500)
+            log = File.ReadAllText("D:/stk/cashreport.log")
+            If Text.RegularExpressions.Regex.IsMatch(log, pattern) Then Exit For
+        Next
+        Return log
+    End Function
+
+    <Fact>
+    Public Sub J1_StartReportsTheVaultEachInterval()
+        UseConfig(File.ReadAllText("config.json"))
+        OneVault(New Random().Next(1000, 100000), 100)
+        File.Delete("D:/stk/cashreport.log")
+        StartReporting()
+        Try
+            ' Three ticks: the first sends the vault, the next ones find it unchanged.
+            Dim log = WaitForLog("(check_and_insert_records[\s\S]*){3}")
+            Assert.Matches("Sending: check_and_insert_records\r\n.* Response received: (inserted|exists)\r\n", log)
+            Assert.Matches("Sending \(check_cash\).*\r\n.* Response received: inserted\r\n", log)
+            Assert.Contains("Response received: updated 26", log)
+            Assert.Single(Text.RegularExpressions.Regex.Matches(log, "Sending \(check_cash\)"))
+        Finally
+            Dim timer = GetType(Module1).GetField("aTimer", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+            CType(timer.GetValue(Nothing), Timers.Timer).Dispose()
+        End Try
+    End Sub
+
     <Fact>
     Public Sub J2_ConfigIsWrittenWhenMissingAndReadWhenPresent()
         File.Delete("D:\stk\config.json")
@@ -84,6 +124,19 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub J5_RegistrationAnswers()
+        IsConnected = False
+        Assert.Equal("Socket not connected", CheckAndInsertRecords(prg, "secret"))
+
+        UseConfig("{""serverUrl"":""http://127.0.0.1:9/""}")
+        ConnectSocket()
+        Assert.Equal("Timeout waiting for response", CheckAndInsertRecords(prg, "secret"))
+
+        Connect()
+        Assert.Contains(CheckAndInsertRecords(prg, "secret"), {"inserted", "exists"})
+    End Sub
+
+    <Fact>
     Public Sub J6_OnlyChangedFieldsAreGiven()
         OneVault(6, 0)
         Dim first = GetChangedFields(Query("SELECT * FROM cash_report"))
@@ -101,9 +154,35 @@ Public Class JobTests
     End Sub
 
     <Fact>
+    Public Sub J7_VaultReportReachesTheServer()
+        Connect()
+        Dim fields As New List(Of FieldData) From {
+            New FieldData With {.Key = "val1", .Value = 12.5D, .Name = "cash"},
+            New FieldData With {.Key = "val2", .Value = 3D, .Name = "cheques"}}
+        Assert.Equal("inserted", CheckCashIS(New Random().Next(1000, 100000), "vault", prg))
+        Assert.Equal("updated 2", SendCashRep(fields, 1))
+    End Sub
+
+    <Fact>
     Public Sub J8_WriteLogAppendsATimestampedLine()
         Dim msg = "J8 ✅ سطر " & Guid.NewGuid().ToString()
         write_log(msg)
         Assert.Matches("\d{4}-\d\d-\d\d \d\d:\d\d:\d\d " & msg, File.ReadAllText("D:/stk/cashreport.log"))
     End Sub
+
+    <Fact>
+    Public Async Function J9_SocketClientConnectsEmitsAndDisconnects() As Task
+        Dim client As New SocketIoLibrary.SocketClient()
+        Dim answers As New Concurrent.BlockingCollection(Of String)()
+        Await client.ConnectAsync("http://127.0.0.1:3000/")
+        client.On("check_response", Sub(answer) answers.Add(answer))
+        Await client.EmitAsync("check_cash", "{""record_id"":""J9 " & Guid.NewGuid().ToString() & """}")
+        Dim received As String = Nothing
+        Assert.True(answers.TryTake(received, 10000))
+        Assert.Equal("inserted", received)
+
+        Await client.DisconnectAsync()
+        Await client.EmitAsync("check_cash", "{""record_id"":""J9""}")
+        Assert.False(answers.TryTake(received, 1000))
+    End Function
 End Class
