@@ -176,9 +176,12 @@ Public Class JobTests
         Dim answers As New Concurrent.BlockingCollection(Of String)()
         Await client.ConnectAsync("http://127.0.0.1:3000/")
         client.On("check_response", Sub(answer) answers.Add(answer))
-        Await client.EmitAsync("check_cash", "{""record_id"":""J9 " & Guid.NewGuid().ToString() & """}")
+        ' ConnectAsync returns before the connection is up, and what is emitted before it is dropped.
         Dim received As String = Nothing
-        Assert.True(answers.TryTake(received, 10000))
+        For i = 1 To 10
+            Await client.EmitAsync("check_cash", "{""record_id"":""J9 " & Guid.NewGuid().ToString() & """}")
+            If answers.TryTake(received, 1000) Then Exit For
+        Next
         Assert.Equal("inserted", received)
 
         Await client.DisconnectAsync()
