@@ -15,7 +15,7 @@ Module ModuleSocket
     ' 1. الاتصال الأولي
     Public Sub ConnectSocket()
         Try
-            client.ConnectAsync(LoadConfig().serverUrl)
+            client.ConnectAsync(LoadConfig().serverUrl).GetAwaiter().GetResult()
             IsConnected = True
             write_log("✅ Connected to server")
 

@@ -52,10 +52,6 @@ Public Class JobTests
     Private Shared Sub Connect()
         UseConfig(File.ReadAllText("config.json"))
         ConnectSocket()
-        ' What is emitted before the connection is up is dropped, and the wait times out.
-        For i = 1 To 10
-            If CheckAndInsertRecords(prg, "secret") <> "Timeout waiting for response" Then Exit Sub
-        Next
     End Sub
 
     Private Shared Function WaitForLog(pattern As String) As String
@@ -130,7 +126,7 @@ Public Class JobTests
 
         UseConfig("{""serverUrl"":""http://127.0.0.1:9/""}")
         ConnectSocket()
-        Assert.Equal("Timeout waiting for response", CheckAndInsertRecords(prg, "secret"))
+        Assert.Equal("Socket not connected", CheckAndInsertRecords(prg, "secret"))
 
         Connect()
         Assert.Contains(CheckAndInsertRecords(prg, "secret"), {"inserted", "exists"})
@@ -176,12 +172,9 @@ Public Class JobTests
         Dim answers As New Concurrent.BlockingCollection(Of String)()
         Await client.ConnectAsync("http://127.0.0.1:3000/")
         client.On("check_response", Sub(answer) answers.Add(answer))
-        ' ConnectAsync returns before the connection is up, and what is emitted before it is dropped.
         Dim received As String = Nothing
-        For i = 1 To 10
-            Await client.EmitAsync("check_cash", "{""record_id"":""J9 " & Guid.NewGuid().ToString() & """}")
-            If answers.TryTake(received, 1000) Then Exit For
-        Next
+        Await client.EmitAsync("check_cash", "{""record_id"":""J9 " & Guid.NewGuid().ToString() & """}")
+        Assert.True(answers.TryTake(received, 3000))
         Assert.Equal("inserted", received)
 
         Await client.DisconnectAsync()

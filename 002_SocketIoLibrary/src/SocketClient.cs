@@ -17,9 +17,14 @@ namespace SocketIoLibrary
                 ReconnectionDelay = 2000
             });
 
-            // Subscribed before connecting so the first connection is also reported.
-            client.OnConnected += (sender, e) => { Console.WriteLine("Connected."); };
-            await client.ConnectAsync();
+            // Subscribed before connecting so the first connection is also reported. The library's
+            // ConnectAsync returns before the server has accepted the connection, or after giving up.
+            var connected = new TaskCompletionSource<bool>();
+            client.OnConnected += (sender, e) => { Console.WriteLine("Connected."); connected.TrySetResult(true); };
+            client.OnError += (sender, e) => connected.TrySetException(new Exception(e));
+            client.OnReconnectFailed += (sender, e) => connected.TrySetException(new Exception("No connection to " + serverUrl));
+            await client.ConnectAsync().ConfigureAwait(false);
+            await connected.Task.ConfigureAwait(false);
         }
 
         public async Task EmitAsync(string eventName, object data)
