@@ -4,11 +4,17 @@ Imports Newtonsoft.Json
 Module ModuleSocket
     Private client As New SocketClient()
     ''' <summary>
-    ''' All requests share this event and LastResponse, so only one request may wait at a time. Any
-    ''' check_response sets it, whichever request it answers.
+    ''' All requests share this event and LastResponse, so only one request may wait at a time. A
+    ''' check_response sets it unless it is the late answer of a request that timed out.
     ''' </summary>
     Private ReadOnly ResponseEvent As New Threading.ManualResetEvent(False)
     Private LastResponse As String = String.Empty
+    ''' <summary>
+    ''' Answers still due to requests that timed out on the connection LateOn. The server answers in
+    ''' turn, so the next answers there are theirs; a new connection gets none of them.
+    ''' </summary>
+    Private LateReplies As Integer
+    Private LateOn As String
     Public IsConnected As Boolean = False
 
 
@@ -20,13 +26,31 @@ Module ModuleSocket
             write_log("✅ Connected to server")
 
             client.On("check_response", Sub(response)
-                                            LastResponse = response
-                                            write_log("📩 Response received: " & LastResponse)
-                                            ResponseEvent.Set()
+                                            write_log("📩 Response received: " & response)
+                                            SyncLock ResponseEvent
+                                                If LateReplies > 0 AndAlso LateOn = client.Id Then
+                                                    LateReplies -= 1
+                                                Else
+                                                    LastResponse = response
+                                                    ResponseEvent.Set()
+                                                End If
+                                            End SyncLock
                                         End Sub)
         Catch ex As Exception
             write_log("❌ Connection error: " & ex.Message)
         End Try
+    End Sub
+
+    ''' <summary>
+    ''' Notes that a request sent on the connection sentOn timed out, unless its answer came just now.
+    ''' </summary>
+    Private Sub ExpectLateAnswer(sentOn As String)
+        SyncLock ResponseEvent
+            If ResponseEvent.WaitOne(0) Then Return
+            If LateOn <> sentOn Then LateReplies = 0
+            LateOn = sentOn
+            LateReplies += 1
+        End SyncLock
     End Sub
 
     Public Function CheckAndInsertRecords(prg As Integer, pass As String) As String
@@ -48,6 +72,7 @@ Module ModuleSocket
 
                 ' Reset before emitting, so an earlier response cannot release this wait.
                 ResponseEvent.Reset()
+                Dim sentOn = client.Id
                 client.EmitAsync("check_and_insert_records", json)
 
                 ' Blocks the calling thread for up to 3 seconds. A timeout returns text rather
@@ -55,6 +80,7 @@ Module ModuleSocket
                 If ResponseEvent.WaitOne(3000) Then
                     Return LastResponse
                 Else
+                    ExpectLateAnswer(sentOn)
                     Return "Timeout waiting for response"
                 End If
             End If
@@ -97,11 +123,13 @@ Module ModuleSocket
         write_log("➡️ Sending (check_cash): " & json)
 
         ResponseEvent.Reset()
+        Dim sentOn = client.Id
         client.EmitAsync("check_cash", json)
 
         If ResponseEvent.WaitOne(3000) Then
             Return LastResponse
         Else
+            ExpectLateAnswer(sentOn)
             Return "⏰ Timeout waiting for response"
         End If
     End Function
@@ -123,11 +151,13 @@ Module ModuleSocket
         write_log("➡️ Sending (send_cash_rep): " & json)
 
         ResponseEvent.Reset()
+        Dim sentOn = client.Id
         client.EmitAsync("send_cash_rep", json)
 
         If ResponseEvent.WaitOne(3000) Then
             Return LastResponse
         Else
+            ExpectLateAnswer(sentOn)
             Return "⏰ Timeout waiting for response"
         End If
     End Function

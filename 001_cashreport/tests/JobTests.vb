@@ -128,6 +128,19 @@ Public Class JobTests
         ConnectSocket()
         Assert.Equal("Socket not connected", CheckAndInsertRecords(prg, "secret"))
 
+        ' A server that answers the first request 4 s after connecting, then each in turn.
+        Dim script = "const io = new (require('socket.io').Server)(3100); io.on('connection', s => { let n = 0, last = new Promise(r => setTimeout(r, 4000));" &
+            " s.on('check_and_insert_records', () => { const k = ++n; last = last.then(() => s.emit('check_response', 'answer ' + k)) }) })"
+        Dim slow = Process.Start(New ProcessStartInfo("node", "-e """ & script & """") With {.WorkingDirectory = "../../../../../stubs/socket-server"})
+        Try
+            UseConfig("{""serverUrl"":""http://127.0.0.1:3100/""}")
+            ConnectSocket()
+            Assert.Equal("Timeout waiting for response", CheckAndInsertRecords(prg, "secret"))
+            Assert.Equal("answer 2", CheckAndInsertRecords(prg, "secret"))
+        Finally
+            slow.Kill()
+        End Try
+
         Connect()
         Assert.Contains(CheckAndInsertRecords(prg, "secret"), {"inserted", "exists"})
     End Sub

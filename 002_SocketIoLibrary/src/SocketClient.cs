@@ -27,6 +27,9 @@ namespace SocketIoLibrary
             await connected.Task.ConfigureAwait(false);
         }
 
+        // Changes with each connection, also after a reconnection.
+        public string Id => client?.Id;
+
         public async Task EmitAsync(string eventName, object data)
         {
             // Events sent before connecting or while disconnected are dropped without error.
