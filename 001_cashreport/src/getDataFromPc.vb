@@ -70,6 +70,7 @@ Module getDataFromPc
             prg = CShort(x_data.prg)
 
         Catch ex As Exception
+            FileClose(fileNumber)
             write_log("fileData: " & ex.Message)
         End Try
 
