@@ -7,7 +7,7 @@ Imports Xunit
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' One test a job of cashreport, run in the output folder with MONO_IOMAP=all, so that the
+''' Tests of cashreport, run in the output folder with MONO_IOMAP=all, so that the
 ''' program's D:\stk\ is ./D:/stk here. MariaDB and the report server stand-in must be running
 ''' (stubs/setup.sh); config.json here is stubs/config.json, which points at them.
 ''' </summary>
@@ -65,7 +65,7 @@ Public Class JobTests
     End Function
 
     <Fact>
-    Public Sub J1_StartReportsTheVaultEachInterval()
+    Public Sub StartReportsTheVaultEachInterval()
         UseConfig(File.ReadAllText("config.json"))
         OneVault(New Random().Next(1000, 100000), 100)
         File.Delete("D:/stk/cashreport.log")
@@ -84,7 +84,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J2_ConfigIsWrittenWhenMissingAndReadWhenPresent()
+    Public Sub ConfigIsWrittenWhenMissingAndReadWhenPresent()
         File.Delete("D:\stk\config.json")
         File.Delete("D:/stk/config.json")
         Assert.Equal(120000, GetIntervalMs())
@@ -95,7 +95,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J3_CustomerFileGivesTheCustomer()
+    Public Sub CustomerFileGivesTheCustomer()
         For Each f In Directory.GetFiles("D:/stk", "*.CDT")
             File.Delete(f)
         Next
@@ -114,13 +114,13 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J4_GetPassShiftsAndKeepsEvenPositions()
+    Public Sub GetPassShiftsAndKeepsEvenPositions()
         ' Its comment: a shifted "abcd" gives "bd".
         Assert.Equal("bd", get_pass("xyzbcde").pass_)
     End Sub
 
     <Fact>
-    Public Sub J5_RegistrationAnswers()
+    Public Sub RegistrationAnswers()
         IsConnected = False
         Assert.Equal("Socket not connected", CheckAndInsertRecords(prg, "secret"))
 
@@ -146,7 +146,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J6_OnlyChangedFieldsAreGiven()
+    Public Sub OnlyChangedFieldsAreGiven()
         OneVault(6, 0)
         Dim first = GetChangedFields(Query("SELECT * FROM cash_report"))
         Assert.Equal(26, first.Count)
@@ -163,7 +163,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J7_VaultReportReachesTheServer()
+    Public Sub VaultReportReachesTheServer()
         Connect()
         Dim fields As New List(Of FieldData) From {
             New FieldData With {.Key = "val1", .Value = 12.5D, .Name = "cash"},
@@ -173,25 +173,25 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub J8_WriteLogAppendsATimestampedLine()
-        Dim msg = "J8 ✅ سطر " & Guid.NewGuid().ToString()
+    Public Sub WriteLogAppendsATimestampedLine()
+        Dim msg = "✅ سطر " & Guid.NewGuid().ToString()
         write_log(msg)
         Assert.Matches("\d{4}-\d\d-\d\d \d\d:\d\d:\d\d " & msg, File.ReadAllText("D:/stk/cashreport.log"))
     End Sub
 
     <Fact>
-    Public Async Function J9_SocketClientConnectsEmitsAndDisconnects() As Task
+    Public Async Function SocketClientConnectsEmitsAndDisconnects() As Task
         Dim client As New SocketIoLibrary.SocketClient()
         Dim answers As New Concurrent.BlockingCollection(Of String)()
         Await client.ConnectAsync("http://127.0.0.1:3000/")
         client.On("check_response", Sub(answer) answers.Add(answer))
         Dim received As String = Nothing
-        Await client.EmitAsync("check_cash", "{""record_id"":""J9 " & Guid.NewGuid().ToString() & """}")
+        Await client.EmitAsync("check_cash", "{""record_id"":""" & Guid.NewGuid().ToString() & """}")
         Assert.True(answers.TryTake(received, 3000))
         Assert.Equal("inserted", received)
 
         Await client.DisconnectAsync()
-        Await client.EmitAsync("check_cash", "{""record_id"":""J9""}")
+        Await client.EmitAsync("check_cash", "{""record_id"":""after disconnect""}")
         Assert.False(answers.TryTake(received, 1000))
     End Function
 End Class
