@@ -18,7 +18,7 @@ Module ModuleSocket
     Public IsConnected As Boolean = False
 
 
-    ' 1. الاتصال الأولي
+    ' الاتصال الأولي
     Public Sub ConnectSocket()
         Try
             client.ConnectAsync(LoadConfig().serverUrl).GetAwaiter().GetResult()

@@ -90,12 +90,9 @@ Module getDataFromPc
 
         Dim y As Integer
         Dim i As Integer
-        Dim l As Integer
         Dim x_v As String
         Dim z_v As String
 
-        l = Len(xstr)
-        z_v = ""
         xstr = Mid(xstr, 4, Len(xstr) - 3)
         For i = 1 To Len(Trim(xstr))
             If Asc(Mid(Trim(xstr), i, 1)) <> 0 Then
